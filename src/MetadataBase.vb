@@ -305,7 +305,6 @@ Public Class MetadataUtility
     Dim dt = dataProvider.GetSchemaTable()
     Dim dv As DataView = dt.DefaultView
     dv.RowFilter = "TABLE_TYPE IN ('TABLE','VIEW')"
-    Dim cmd As New Data.OleDb.OleDbCommand()
     Dim sTabSchemaHEader As String = Nothing
     Dim arTables As New List(Of TableInfo)(dv.Count)
 

@@ -774,7 +774,7 @@ Partial Public Class rdMetadataTable
                 End If
                 If sNew.Equals(sPrev) Then Return True
                 ' sNew does not equal sPrev. Confirm that sNew is not a duplicate before assigning to TableName
-                If Me.Element.SelectSingleNode(String.Format("Table[@TableName={0}]", rdUtility.XPathQuote(sNew))) IsNot Nothing Then
+                If Me.Element.ParentNode.SelectSingleNode(String.Format("Table[@TableName={0}]", rdUtility.XPathQuote(sNew))) IsNot Nothing Then
                     Me.sLastError = String.Format("Custom Tables require a unique Table Name. The name [{0}] is already in use.", sNew)
                     Return False
                 End If

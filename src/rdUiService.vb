@@ -807,6 +807,7 @@ Public Class rdUiService
 
 		If objJoinRelation Is Nothing Then
 			rdScript.AjaxPopupResponse("pupAjaxResponse", "Error", objMetaBuilder.LastError)
+			Exit Sub
 		End If
 
 		HttpContext.Current.Response.Write("JoinRelationID=" & objJoinRelation.JoinRelationID)

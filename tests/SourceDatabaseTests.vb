@@ -36,7 +36,7 @@ Public Class SourceDatabaseTests
     Implements IClassFixture(Of SourceDatabases)
     Private ReadOnly _host As SharedHost
 
-    Public Sub New(ByVal host As SharedHost, ByVal databases As SourceDatabases)
+    Public Sub New(ByVal host As SharedHost)
         _host = host
     End Sub
 

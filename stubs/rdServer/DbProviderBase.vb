@@ -43,9 +43,14 @@ Namespace MetadataProviders
 
         Private Function OpenConnection() As DbConnection
             Dim conn As DbConnection = CreateConnection()
-            conn.ConnectionString = ConnectionString
-            conn.Open()
-            Return conn
+            Try
+                conn.ConnectionString = ConnectionString
+                conn.Open()
+                Return conn
+            Catch
+                conn.Dispose()
+                Throw
+            End Try
         End Function
 
         Private Function ReadTable(ByVal sSql As String, Optional ByVal sSchema As String = Nothing) As DataTable
@@ -65,17 +70,15 @@ Namespace MetadataProviders
         End Function
 
         Public Function TestConnection(ByRef sMessage As String) As Boolean Implements IDataBaseProvider.TestConnection
-            Dim conn As DbConnection = CreateConnection()
             Try
-                conn.ConnectionString = ConnectionString
-                conn.Open()
+                OpenConnection().Dispose()
                 sMessage = Nothing
                 Return True
+            Catch ex As NotImplementedException
+                Throw
             Catch ex As Exception
                 sMessage = rdUtility.GetFullExceptionMessage(ex)
                 Return False
-            Finally
-                conn.Dispose()
             End Try
         End Function
 

@@ -251,9 +251,11 @@ Public Class rdUiService
 			eleConnection.ParentNode.RemoveChild(eleConnection)
 			XmlHelper.SaveFormattedXml(xmlSettings, _sSettingsFilename)
 
-			' Delete any Metadata files that have been uploaded for this connection.
+			' Delete any Metadata files that have been uploaded for this connection, unless another
+			' connection still lists the same ID.
 
 			For Each eleMetadata As XmlElement In eleConnection.SelectNodes("Metadata")
+				If Not IsNothing(xmlSettings.SelectSingleNode("Setting/Connections/Connection/Metadata[@ID=" & sXPathLiteral(eleMetadata.GetAttribute("ID")) & "]")) Then Continue For
 				' A file that is missing or cannot be deleted is skipped, so the remaining files
 				' are still attempted.
 				Try
@@ -352,8 +354,8 @@ Public Class rdUiService
 
 		Dim iAppendCount As Integer
 		' For connection Sales, the first try is SalesMetadata / "Sales Metadata", then
-		' SalesMetadata2 / "Sales Metadata 2". Uniqueness is checked only among this connection's
-		' Metadata children.
+		' SalesMetadata2 / "Sales Metadata 2". The file name depends only on the ID, so an ID
+		' listed under any connection is taken.
 		For iAppendCount = 1 To 1000
 
 			If iAppendCount = 1 Then
@@ -365,7 +367,7 @@ Public Class rdUiService
 			End If
 
 			Dim eleExisting As XmlElement = _
-				eleConnection.SelectSingleNode("Metadata[@ID=" & sXPathLiteral(sMetadataID) & "]")
+				xmlSettings.SelectSingleNode("Setting/Connections/Connection/Metadata[@ID=" & sXPathLiteral(sMetadataID) & "]")
 
 			If IsNothing(eleExisting) Then
 				Exit For

@@ -16,6 +16,15 @@ Public Class ConnectionJobTests
         Return DirectCast(_host.Settings().SelectSingleNode("/Setting/Connections/Connection[@ID='" & sConnectionID & "']"), XmlElement)
     End Function
 
+    ''' <summary>Lists sMetadataID under the connection as well, as by editing the settings file.</summary>
+    Private Sub ListMetadataUnder(ByVal sConnectionID As String, ByVal sMetadataID As String)
+        Dim xmlSettings As XmlDocument = _host.Settings()
+        Dim eleShared As XmlElement = xmlSettings.CreateElement("Metadata")
+        eleShared.SetAttribute("ID", sMetadataID)
+        xmlSettings.SelectSingleNode("/Setting/Connections/Connection[@ID='" & sConnectionID & "']").AppendChild(eleShared)
+        xmlSettings.Save(Path.Combine(_host.Root, "_Definitions", "_Settings.lgx"))
+    End Sub
+
     <Fact>
     Public Sub AddConnection_AddsASqlServerConnectionUnderTheNextFreeID()
         Dim sFirst As String = AddConnection()
@@ -61,6 +70,18 @@ Public Class ConnectionJobTests
     End Sub
 
     <Fact>
+    Public Sub RemoveConnection_KeepsAMetadataFileThatAnotherConnectionLists()
+        Dim sMetadataID As String = BuilderHost.AnswerValue(_host.Send("AddMetadata", "ConnectionID", AddConnection()), "MetadataID")
+        Dim sID As String = AddConnection()
+        ListMetadataUnder(sID, sMetadataID)
+
+        _host.Send("RemoveConnection", "ConnectionID", sID)
+
+        Assert.Null(Connection(sID))
+        Assert.True(File.Exists(_host.MetadataPath(sMetadataID)))
+    End Sub
+
+    <Fact>
     Public Sub AddMetadata_ListsTheMetadataAndCreatesItsFile()
         Dim sID As String = AddConnection()
 
@@ -69,6 +90,20 @@ Public Class ConnectionJobTests
         Assert.Equal(sID & "Metadata", sMetadataID)
         Assert.Equal(sID & " Metadata", DirectCast(Connection(sID).SelectSingleNode("Metadata[@ID='" & sMetadataID & "']"), XmlElement).GetAttribute("MetadataName"))
         Assert.NotNull(_host.Metadata(sMetadataID).SelectSingleNode("/Metadata"))
+    End Sub
+
+    <Fact>
+    Public Sub AddMetadata_PassesOverAnIDThatARenamedConnectionLists()
+        Dim sID As String = AddConnection()
+        Dim sMetadataID As String = BuilderHost.AnswerValue(_host.Send("AddMetadata", "ConnectionID", sID), "MetadataID")
+        File.WriteAllText(_host.MetadataPath(sMetadataID), "<Metadata><Table TableName='orders'/></Metadata>")
+        _host.Send("ConnectionSetValue", "ConnectionID", sID, "Attribute", "ID", "Value", sID & "Renamed")
+        _host.Send("ConnectionSetValue", "ConnectionID", AddConnection(), "Attribute", "ID", "Value", sID)
+
+        Dim sAnswer As String = _host.Send("AddMetadata", "ConnectionID", sID)
+
+        Assert.Equal("MetadataID=" & sMetadataID & "2", sAnswer)
+        Assert.NotNull(_host.Metadata(sMetadataID).SelectSingleNode("/Metadata/Table"))
     End Sub
 
     <Fact>
@@ -104,11 +139,7 @@ Public Class ConnectionJobTests
         Dim sID As String = AddConnection()
         Dim sOtherID As String = AddConnection()
         Dim sMetadataID As String = BuilderHost.AnswerValue(_host.Send("AddMetadata", "ConnectionID", sID), "MetadataID")
-        Dim xmlSettings As XmlDocument = _host.Settings()
-        Dim eleShared As XmlElement = xmlSettings.CreateElement("Metadata")
-        eleShared.SetAttribute("ID", sMetadataID)
-        xmlSettings.SelectSingleNode("/Setting/Connections/Connection[@ID='" & sOtherID & "']").AppendChild(eleShared)
-        xmlSettings.Save(Path.Combine(_host.Root, "_Definitions", "_Settings.lgx"))
+        ListMetadataUnder(sOtherID, sMetadataID)
 
         _host.Send("RemoveMetadata", "ConnectionID", sID, "MetadataID", sMetadataID)
         Assert.Null(Connection(sID).SelectSingleNode("Metadata"))

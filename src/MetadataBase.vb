@@ -559,9 +559,10 @@ Public Class XmlHelper
     Dim oEncoding As System.Text.Encoding
 
     If xmlDoc.FirstChild IsNot Nothing AndAlso xmlDoc.FirstChild.NodeType = Xml.XmlNodeType.XmlDeclaration Then
-      ' The file is written in the encoding named by the declaration. Without a declaration it is
-      ' UTF-8, which writes a byte order mark.
-      oEncoding = System.Text.Encoding.GetEncoding(DirectCast(xmlDoc.FirstChild, Xml.XmlDeclaration).Encoding)
+      ' The file is written in the encoding named by the declaration. Without a declaration, or
+      ' with one that names no encoding, it is UTF-8, which writes a byte order mark.
+      Dim sEncoding As String = DirectCast(xmlDoc.FirstChild, Xml.XmlDeclaration).Encoding
+      oEncoding = If(sEncoding = "", System.Text.Encoding.UTF8, System.Text.Encoding.GetEncoding(sEncoding))
       bWriteDeclaration = True
     Else
       oEncoding = System.Text.Encoding.UTF8
@@ -569,7 +570,7 @@ Public Class XmlHelper
     End If
 
     Dim sDir As String = IO.Path.GetDirectoryName(sFilename)
-    If Not IO.Directory.Exists(sDir) Then
+    If Not String.IsNullOrEmpty(sDir) AndAlso Not IO.Directory.Exists(sDir) Then
       IO.Directory.CreateDirectory(sDir)
     End If
 

@@ -36,6 +36,16 @@ Public Class ConnectionJobTests
     End Sub
 
     <Fact>
+    Public Sub AddConnection_SavesASettingsFileWhoseDeclarationNamesNoEncoding()
+        Using host As New BuilderHost(18483)
+            File.WriteAllText(Path.Combine(host.Root, "_Definitions", "_Settings.lgx"), "<?xml version=""1.0""?><Setting><Connections/></Setting>")
+
+            Assert.Equal("ConnectionID=Connection", host.Send("AddConnection"))
+            Assert.NotNull(host.Settings().SelectSingleNode("/Setting/Connections/Connection[@ID='Connection']"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ConnectionSetValue_StoresGenericAttributesUnderTheTypesName()
         Dim sID As String = AddConnection()
         _host.Send("ConnectionSetValue", "ConnectionID", sID, "Attribute", "Server", "Value", "db1")

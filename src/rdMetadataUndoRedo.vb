@@ -34,8 +34,9 @@ Public Class rdMetadataUndoRedo
         sCurrUndo = HttpContext.Current.Session("rdMdCurrUndo")
         bWasTruncated = False
 
-        ' If we are performing an Undo/Redo, then truncate everything after the current undo
-        If Not bDontTruncate AndAlso sCurrUndo <> "" Then
+        ' If we are performing an Undo/Redo, then truncate everything after the current undo. After
+        ' undoing the oldest entry, current is cleared and only that entry is kept.
+        If Not bDontTruncate AndAlso sUndoStack <> "" Then
             sParts = sUndoStack.Split(",")
             iPos = Array.IndexOf(sParts, sCurrUndo)
             If iPos < sParts.Length - 1 Then  ' current undo is NOT last item in list

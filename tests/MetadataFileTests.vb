@@ -215,6 +215,21 @@ Public Class MetadataFileTests
     End Sub
 
     <Fact>
+    Public Sub Undo_AfterEverythingIsUndoneANewChangeDropsTheUndoneOnes()
+        _host.NewSession()
+        Dim sMetadataID As String = NewMetadata()
+        _host.Send("ColumnSetValue", "MetadataID", sMetadataID, "TableName", "orders", "ColumnName", "order_id", "Attribute", "FriendlyName", "Value", "Number")
+        _host.Send("Undo", "MetadataID", sMetadataID)
+        _host.Send("ColumnSetValue", "MetadataID", sMetadataID, "TableName", "orders", "ColumnName", "order_id", "Attribute", "FriendlyName", "Value", "Code")
+
+        _host.Send("Undo", "MetadataID", sMetadataID)
+        _host.Send("Undo", "MetadataID", sMetadataID)
+
+        Assert.Equal("Order Id", Element(sMetadataID, "Table/Column[@ColumnName='order_id']").GetAttribute("FriendlyName"))
+        Assert.Equal("False True", Cookie("rdMdAllowUndo") & " " & Cookie("rdMdAllowRedo"))
+    End Sub
+
+    <Fact>
     Public Sub UndoAndRedo_TakeBackAndPutBackAChangeToTheSettingsFile()
         _host.NewSession()
         Dim sID As String = BuilderHost.AnswerValue(_host.Send("AddConnection"), "ConnectionID")

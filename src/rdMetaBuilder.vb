@@ -671,7 +671,7 @@ Public Class rdMetaBuilder
                sAttribute.Equals("SqlSource") AndAlso table.HideTable Then
                 ' The connection ID is looked up once and reused for the rest of the batch.
                 If sConnID Is Nothing Then sConnID = ConnectionElement.GetAttribute("ID")
-                MergeColumnsFromSource(sConnID, table, sErrors)
+                If Not MergeColumnsFromSource(sConnID, table, sErrors) Then bAllTrue = False
             End If
         Else
             bAllTrue = False
@@ -703,6 +703,7 @@ Public Class rdMetaBuilder
         End If
         ' Joins are fetched after the loop because a join needs both of its tables visible.
         If bGetNewJoins Then GetJoins()
+        AddError(sErrors)
         Return bAllOk
     End Function
 

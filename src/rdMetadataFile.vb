@@ -469,7 +469,7 @@ Partial Public Class rdMetadataJoinRelation
 
     Public Function FindJoinRelationDetails(ByVal sFromColumnName As String, ByVal sToColumnName As String) As rdMetadataJoinRelationDetails
         Dim eleDetails As XmlElement
-        eleDetails = DirectCast(Me.Element.SelectSingleNode(String.Format("JoinRelationDetails[@FromColumnName='{0}' and @ToColumnName='{1}']", sFromColumnName, sToColumnName)), XmlElement)
+        eleDetails = DirectCast(Me.Element.SelectSingleNode(String.Format("JoinRelationDetails[@FromColumnName={0} and @ToColumnName={1}]", rdUtility.XPathQuote(sFromColumnName), rdUtility.XPathQuote(sToColumnName))), XmlElement)
         If eleDetails Is Nothing Then Return Nothing
         Return New rdMetadataJoinRelationDetails(eleDetails)
     End Function
@@ -809,7 +809,7 @@ Partial Public Class rdMetadataTable
     Public Function FindColumn(ByVal sColumnName As String) As rdMetadataColumn
         If String.IsNullOrEmpty(sColumnName) Then Return Nothing
         ' The first matching Column is returned, in document order.
-        Dim eleColumn As XmlElement = DirectCast(Me.Element.SelectSingleNode(String.Format("Column[@ColumnName='{0}']", sColumnName)), XmlElement)
+        Dim eleColumn As XmlElement = DirectCast(Me.Element.SelectSingleNode(String.Format("Column[@ColumnName={0}]", rdUtility.XPathQuote(sColumnName))), XmlElement)
         If Not eleColumn Is Nothing Then Return New rdMetadataColumn(eleColumn)
         Return Nothing
     End Function

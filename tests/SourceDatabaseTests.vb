@@ -2,7 +2,8 @@ Imports System.Data.Common
 
 ''' <summary>
 ''' The tests' tables on MariaDB and PostgreSQL (tests/databases.sh makes the user and database):
-''' customers, orders with a foreign key to customers, a view, and on PostgreSQL a second schema.
+''' customers, orders with a foreign key to customers, a view, and on PostgreSQL a second schema
+''' and owners and pets, keyed on a column whose name holds an apostrophe.
 ''' </summary>
 Public Class SourceDatabases
     Public Sub New()
@@ -12,11 +13,12 @@ Public Class SourceDatabases
             "CREATE TABLE orders (order_id int PRIMARY KEY, customer_id int, amount decimal(10,2), placed datetime, paid boolean, FOREIGN KEY (customer_id) REFERENCES customers (customer_id));" &
             "CREATE VIEW big_orders AS SELECT * FROM orders WHERE amount > 100;")
         Run(New Npgsql.NpgsqlConnection(),
-            "DROP SCHEMA IF EXISTS sales CASCADE; DROP VIEW IF EXISTS big_orders; DROP TABLE IF EXISTS orders, customers;" &
+            "DROP SCHEMA IF EXISTS sales CASCADE; DROP VIEW IF EXISTS big_orders; DROP TABLE IF EXISTS orders, customers, pets, owners;" &
             "CREATE TABLE customers (customer_id int PRIMARY KEY, customer_name varchar(50), joined date);" &
             "CREATE TABLE orders (order_id int PRIMARY KEY, customer_id int REFERENCES customers, amount numeric(10,2), placed timestamp, paid boolean);" &
             "CREATE VIEW big_orders AS SELECT * FROM orders WHERE amount > 100;" &
-            "CREATE SCHEMA sales; CREATE TABLE sales.targets (target_id int PRIMARY KEY, customer_id int REFERENCES public.customers);")
+            "CREATE SCHEMA sales; CREATE TABLE sales.targets (target_id int PRIMARY KEY, customer_id int REFERENCES public.customers);" &
+            "CREATE TABLE owners (""owner's id"" int PRIMARY KEY); CREATE TABLE pets (pet_id int PRIMARY KEY, ""owner's id"" int REFERENCES owners);")
     End Sub
 
     Private Shared Sub Run(ByVal conn As DbConnection, ByVal sSql As String)
@@ -120,6 +122,19 @@ Public Class SourceDatabaseTests
     End Sub
 
     <Fact>
+    Public Sub GetColumnsFromSource_MergesKeyColumnsWithAnApostropheOnce()
+        Dim asIDs As String() = NewMetadata("PostgreSql")
+        _host.Send("CreateMetadata", "ConnectionID", asIDs(0), "MetadataID", asIDs(1))
+        _host.Send("TableSetValue", "MetadataID", asIDs(1), "TableNames", "owners¿pets", "Attribute", "HideTable", "Value", "False")
+
+        Dim sAnswer As String = _host.Send("GetColumnsFromSource", "ConnectionID", asIDs(0), "MetadataID", asIDs(1), "TableName", "pets", "PopupID", "pup")
+
+        Assert.Equal("Success", BuilderHost.AnswerValue(sAnswer, "Title"))
+        Assert.Equal({"pet_id", "owner's id"}, Table(asIDs(1), "pets").SelectNodes("Column/@ColumnName").Cast(Of XmlAttribute)().Select(Function(a) a.Value))
+        Assert.Equal(4, _host.Metadata(asIDs(1)).SelectNodes("/Metadata/JoinRelation[JoinRelationDetails/@FromColumnName=""owner's id""]").Count)
+    End Sub
+
+    <Fact>
     Public Sub TableSetValue_ShowingTablesGeneratesColumnsAndFetchesJoins()
         Dim asIDs As String() = NewMetadata("PostgreSql")
         _host.Send("CreateMetadata", "ConnectionID", asIDs(0), "MetadataID", asIDs(1))
@@ -131,7 +146,7 @@ Public Class SourceDatabaseTests
     End Sub
 
     <Fact>
-    Public Sub TableSetValue_ACustomTablesColumnsComeFromItsSql()
+    Public Sub TableSetValue_ACustomTablesColumnsComeFromItsSqlOrItsErrorIsAnswered()
         Dim asIDs As String() = NewMetadata("MySQL")
         Dim sTable As String = BuilderHost.AnswerValue(_host.Send("AddTable", "MetadataID", asIDs(1)), "TableName")
 
@@ -140,6 +155,11 @@ Public Class SourceDatabaseTests
 
         Assert.Equal("False", Table(asIDs(1), sTable).GetAttribute("HideTable"))
         Assert.Equal({"customer_name", "amount"}, Table(asIDs(1), sTable).SelectNodes("Column/@ColumnName").Cast(Of XmlAttribute)().Select(Function(a) a.Value))
+
+        Dim sAnswer As String = _host.Send("TableSetValue", "MetadataID", asIDs(1), "TableName", sTable, "Attribute", "SqlSource", "Value", "SELECT nope FROM orders")
+
+        Assert.Equal("Success with Errors", BuilderHost.AnswerValue(sAnswer, "Title"))
+        Assert.Contains("Unknown column 'nope'", BuilderHost.AnswerValue(sAnswer, "Message"))
     End Sub
 
     <Fact>

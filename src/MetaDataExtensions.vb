@@ -176,7 +176,7 @@ Public Class rdConnection
     ''' </summary>
     Public Overrides Function OnBeforeChange(sAttribute As String, sPrev As String, sNew As String) As Boolean
         If (sAttribute = "ID") Then
-            If (Element.OwnerDocument.SelectSingleNode(String.Format("Setting/Connections/Connection[@ID='{0}']", sNew)) IsNot Nothing) Then
+            If (Element.OwnerDocument.SelectSingleNode(String.Format("Setting/Connections/Connection[@ID={0}]", rdUtility.XPathQuote(sNew))) IsNot Nothing) Then
                 sLastError = String.Format("The Connection ID [{0}] is already taken.", sNew)
                 Return False
             End If
@@ -366,7 +366,7 @@ Public Class rdConnection
     ''' Searches only the direct Metadata children of this Connection element.
     ''' </summary>
     Public Function ContainsMetadata(ByVal sMetadataID As String) As Boolean
-        Return (Element.SelectSingleNode(String.Format("Metadata[@ID='{0}']", sMetadataID)) IsNot Nothing)
+        Return (Element.SelectSingleNode(String.Format("Metadata[@ID={0}]", rdUtility.XPathQuote(sMetadataID))) IsNot Nothing)
     End Function
 
 End Class

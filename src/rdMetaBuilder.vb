@@ -117,14 +117,16 @@ Public Class rdMetaBuilder
     Private ReadOnly Property _settings() As XmlDocument
         Get
             If __settings Is Nothing Then
-                __settings = New XmlDocument
+                Dim xmlSettings As New XmlDocument
                 Dim sFullSpec = GetSettingsFilename()
                 Try
-                    __settings.Load(sFullSpec)
+                    xmlSettings.Load(sFullSpec)
                 Catch ex As Exception
-                    ' The wrapped message carries the full settings path.
+                    ' The wrapped message carries the full settings path. Nothing is cached, so a
+                    ' later call loads the file again.
                     Throw New Exception(String.Format("Error opening Settings file. {0}", sFullSpec), ex)
                 End Try
+                __settings = xmlSettings
             End If
             Return __settings
         End Get
@@ -252,7 +254,7 @@ Public Class rdMetaBuilder
 
     Public Function FindConnectionMetadata(ByVal sConnectionID As String, ByVal sMetadataID As String) As rdConnectionMetadata
         Dim eleMeta = DirectCast(_settings.SelectSingleNode( _
-               String.Format("Setting/Connections/Connection[@ID='{0}']//Metadata[@ID='{1}']", sConnectionID, sMetadataID)), _
+               String.Format("Setting/Connections/Connection[@ID={0}]//Metadata[@ID={1}]", rdUtility.XPathQuote(sConnectionID), rdUtility.XPathQuote(sMetadataID))), _
                     XmlElement)
         If eleMeta Is Nothing Then Return Nothing
         Dim rdConnMeta As New rdConnectionMetadata(eleMeta)
@@ -271,7 +273,7 @@ Public Class rdMetaBuilder
 
     Public Function FindConnectionMetadatas(ByVal sMetadataID As String) As List(Of rdConnectionMetadata)
         Dim ndConnMetas = _settings.SelectNodes(
-            String.Format("Setting/Connections/Connection/Metadata[@ID='{0}']", sMetadataID))
+            String.Format("Setting/Connections/Connection/Metadata[@ID={0}]", rdUtility.XPathQuote(sMetadataID)))
         Return XmlHelper.CreateList(Of rdConnectionMetadata)(ndConnMetas)
     End Function
 #End Region
@@ -394,7 +396,7 @@ Public Class rdMetaBuilder
 #Region "Properties that are Frequently Used Elements in the Settings File"
     Private Function GetConnectionElement() As XmlElement
         Dim eleConnection = DirectCast(_settings.SelectSingleNode( _
-            String.Format("Setting/Connections/Connection/Metadata[@ID='{0}']", sMetadataID)), XmlElement)
+            String.Format("Setting/Connections/Connection/Metadata[@ID={0}]", rdUtility.XPathQuote(sMetadataID))), XmlElement)
         ' Metadata may sit at any depth under Connection, so the loop climbs ancestors until it
         ' reaches the Connection element. It throws when the ID is not listed.
         While Not (eleConnection Is Nothing OrElse eleConnection.Name.Equals("Connection"))
@@ -409,7 +411,7 @@ Public Class rdMetaBuilder
         ' Null or empty means the connection that owns the current metadata ID.
         If String.IsNullOrEmpty(sConnID) Then Return ConnectionElement
         Dim eleConnection = DirectCast(_settings.SelectSingleNode( _
-            String.Format("Setting/Connections/Connection[@ID='{0}']", sConnID)), XmlElement)
+            String.Format("Setting/Connections/Connection[@ID={0}]", rdUtility.XPathQuote(sConnID))), XmlElement)
         If eleConnection Is Nothing Then Throw New Exception( _
                 String.Format("Could not find Connection element with ID [{0}]", sConnID))
         Return eleConnection
@@ -610,7 +612,7 @@ Public Class rdMetaBuilder
         End If
         ' The // step matches Metadata at any depth under a Connection.
         If Not _settings.SelectSingleNode( _
-                    String.Format("Setting/Connections/Connection//Metadata[@ID='{0}']", sNewMetadataID) _
+                    String.Format("Setting/Connections/Connection//Metadata[@ID={0}]", rdUtility.XPathQuote(sNewMetadataID)) _
                     ) Is Nothing Then
             sError = String.Format("The metadata ID [{0}] is already taken.", sNewMetadataID)
             Return False
@@ -635,6 +637,7 @@ Public Class rdMetaBuilder
 #Region "Public Code to set data values using friendly identifiers"
     Public Function FindColumn(ByVal sTableName As String, ByVal sColumnName As String) As rdMetadataColumn
         Dim rdTable = _metaData.FindTable(sTableName, "", "")
+        If rdTable Is Nothing Then Return Nothing
         Return rdTable.FindColumn(sColumnName)
     End Function
 
@@ -647,9 +650,9 @@ Public Class rdMetaBuilder
         Dim bOk As Boolean
         For i As Integer = 0 To aTableNames.Length - 1
             Dim column As rdMetadataColumn = FindColumn(aTableNames(i), aColumnNames(i))
-            bOk = SetMetadataValue(column, sAttribute, sValue)
-            ' Remaining columns are still processed after a failure. The result is False if any
-            ' one failed.
+            bOk = column IsNot Nothing AndAlso SetMetadataValue(column, sAttribute, sValue)
+            ' Remaining columns are still processed after a failure or a name that is not found.
+            ' The result is False if any one failed.
             If Not bOk Then bAllOk = False
         Next
         Return bAllOk

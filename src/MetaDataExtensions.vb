@@ -6,7 +6,6 @@ Imports MetadataProviders
 Imports rdMetadataProviders
 Imports System.IO
 Imports System.Xml
-Imports rdNewtonsoft.Json
 
 
 ''' <summary>

@@ -2,7 +2,6 @@ Option Strict On
 Option Explicit On
 
 Imports System.Xml
-Imports rdNewtonsoft.Json
 
 ''' <summary>
 ''' Wraps one XmlElement; typed properties in subclasses read and write attributes of the same

@@ -7,11 +7,6 @@ Imports System.Xml
 Imports System.Text.RegularExpressions
 Imports System.Collections.Generic
 
-#If Not NetFrameworkLowestSupported Then
-Imports rdNewtonsoft.Json
-Imports rdNewtonsoft.Json.Linq
-#End If
-
 '****************************************************************************
 Partial Public Class rdMetadataFile
     Inherits rdMetadataBase

@@ -231,15 +231,18 @@ Public Class MetadataUtility
     Dim sAgDataType As String = "Text"
     ' Unlisted codes fall back to "Text".
     Select Case _oleDbType
-      Case 7
+      Case OleDbType.Date
         sAgDataType = "Date"
-      Case 64, 133, 134, 135
+      Case OleDbType.Filetime, OleDbType.DBDate, OleDbType.DBTime, OleDbType.DBTimeStamp
         sAgDataType = "DateTime"
-      Case 8, 72, 129, 130, 200, 201, 202, 203
+      Case OleDbType.BSTR, OleDbType.Guid, OleDbType.Char, OleDbType.WChar,
+           OleDbType.VarChar, OleDbType.LongVarChar, OleDbType.VarWChar, OleDbType.LongVarWChar
         sAgDataType = "Text"
-      Case 11
+      Case OleDbType.Boolean
         sAgDataType = "Boolean"
-      Case 2, 3, 4, 5, 6, 14, 16, 17, 18, 19, 20, 21, 131, 139
+      Case OleDbType.SmallInt, OleDbType.Integer, OleDbType.Single, OleDbType.Double, OleDbType.Currency,
+           OleDbType.Decimal, OleDbType.TinyInt, OleDbType.UnsignedTinyInt, OleDbType.UnsignedSmallInt,
+           OleDbType.UnsignedInt, OleDbType.BigInt, OleDbType.UnsignedBigInt, OleDbType.Numeric, OleDbType.VarNumeric
         sAgDataType = "Number"
     End Select
     Return sAgDataType

@@ -20,7 +20,7 @@ Public Class rdUiService
 	Public Sub ServiceRequest()
  
 		If rdMetaBuilder.IsDisabled Then
-			Throw new Exception("The Web Metadata Builder is disabled")
+			Throw new Exception(rdMetaBuilder.DisabledMessage)
 		End If
 		
 		Dim sMetadataBuilderSecurityRight As String = _

@@ -135,12 +135,12 @@ Public Class rdConnection
     ''' the base class use the attribute name as given.
     ''' </summary>
     Public Overrides Function GetAttribute(sAttribute As String) As String
-        sAttribute = subTranslateConnectionAttribute(sAttribute)
+        sAttribute = TranslateConnectionAttribute(sAttribute)
 
         Return MyBase.GetAttribute(sAttribute)
     End Function
     Public Overrides Function SetString(sAttribute As String, sValue As String) As Boolean
-        sAttribute = subTranslateConnectionAttribute(sAttribute)
+        sAttribute = TranslateConnectionAttribute(sAttribute)
 
         Return MyBase.SetString(sAttribute, sValue)
     End Function
@@ -151,7 +151,7 @@ Public Class rdConnection
     ''' "ConnectionString" stays unprefixed. Names outside the list, such as "Type" and "ID",
     ''' pass through unchanged.
     ''' </summary>
-    Private Function subTranslateConnectionAttribute(sAttribute As String) As String
+    Private Function TranslateConnectionAttribute(sAttribute As String) As String
         If (String.IsNullOrEmpty(Type)) Then Return sAttribute 'Unspecified type, we can't do anything.
         If ((sAttribute = "Server") OrElse (sAttribute = "Database") OrElse (sAttribute = "Port") OrElse (sAttribute = "User") OrElse (sAttribute = "Password") OrElse (sAttribute = "Driver") OrElse (sAttribute = "ConnectionString")) Then
             'Translate generic attributes into specific attributes appropriate to type

@@ -122,10 +122,10 @@ SkipBlock:
     ' Whatever the pattern leaves over is the set of characters to blank out. Each is replaced by
     ' a space wherever it occurs, so the length is kept. For example "Cost ($)" becomes "Cost"
     ' followed by four spaces.
-    Dim oPotentialProblems As String = Regex.Replace(sColumnName, "[\w-'\s]*\w[\s]*", "")
+    Dim sPotentialProblems As String = Regex.Replace(sColumnName, "[\w-'\s]*\w[\s]*", "")
     Dim cProblem As Char
 
-    For Each cProblem In oPotentialProblems.ToCharArray()
+    For Each cProblem In sPotentialProblems.ToCharArray()
       sReturnValue = sReturnValue.Replace(cProblem, " ")
     Next
 
@@ -308,29 +308,29 @@ Public Class MetadataUtility
     Dim dt = dataProvider.GetSchemaTable()
     Dim dv As DataView = dt.DefaultView
     dv.RowFilter = "TABLE_TYPE IN ('TABLE','VIEW')"
-    Dim sTabSchemaHEader As String = Nothing
+    Dim sTabSchemaHeader As String = Nothing
     Dim arTables As New List(Of TableInfo)(dv.Count)
 
     For Each drv As DataRowView In dv
 
       ' The schema column name varies by provider. It is looked up once from the first row, since
       ' all rows share one table.
-      If sTabSchemaHEader Is Nothing Then
+      If sTabSchemaHeader Is Nothing Then
         If drv.Row.Table.Columns.Contains("TABLE_SCHEMA") Then
-          sTabSchemaHEader = "TABLE_SCHEMA"
+          sTabSchemaHeader = "TABLE_SCHEMA"
         ElseIf drv.Row.Table.Columns.Contains("TABLE_SCHEM") Then
-          sTabSchemaHEader = "TABLE_SCHEM"
+          sTabSchemaHeader = "TABLE_SCHEM"
         Else
-          sTabSchemaHEader = String.Empty
+          sTabSchemaHeader = String.Empty
         End If
       End If
       ' Surrounding double quotes are removed from the table name.
       Dim sTable As String = CStr(drv("TABLE_NAME")).Trim().Trim(""""c)
-      Dim stableType As String = CStr(drv("TABLE_TYPE")).Trim()
+      Dim sTableType As String = CStr(drv("TABLE_TYPE")).Trim()
 
       ' A DBNull schema converts to an empty string and is treated as no schema.
-      If sTabSchemaHEader.Length > 0 Then
-        sSchemaName = drv(sTabSchemaHEader).ToString()
+      If sTabSchemaHeader.Length > 0 Then
+        sSchemaName = drv(sTabSchemaHeader).ToString()
       Else
         sSchemaName = String.Empty
       End If
@@ -356,7 +356,7 @@ Public Class MetadataUtility
         ti.QualifiedName = sSchemaName & "." & sTable
       End If
 
-      ti.ObjectType = stableType
+      ti.ObjectType = sTableType
       arTables.Add(ti)
     Next
     Return arTables
@@ -364,10 +364,10 @@ Public Class MetadataUtility
 
   Private Shared Function GetValidLabel(ByVal sColumnName As String) As String
     Dim sReturnValue As String = sColumnName
-    Dim oPotentialProblems As String = Regex.Replace(sColumnName, "[\w-'\s]*\w[\s]*", "")
+    Dim sPotentialProblems As String = Regex.Replace(sColumnName, "[\w-'\s]*\w[\s]*", "")
     Dim cProblem As Char
 
-    For Each cProblem In oPotentialProblems.ToCharArray()
+    For Each cProblem In sPotentialProblems.ToCharArray()
       sReturnValue = sReturnValue.Replace(cProblem, " ")
     Next
 

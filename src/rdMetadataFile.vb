@@ -99,10 +99,10 @@ Partial Public Class rdMetadataFile
     End Function
 
     Public Function FindJoinRelation(ByVal sJoinRelationID As String) As rdMetadataJoinRelation
-        Dim eleJoins As XmlElement
+        Dim eleJoin As XmlElement
         If String.IsNullOrEmpty(sJoinRelationID) Then Return Nothing
-        eleJoins = DirectCast(Me.Element.SelectSingleNode(String.Format("JoinRelation[@JoinRelationID='{0}']", sJoinRelationID)), XmlElement)
-        If Not eleJoins Is Nothing Then Return New rdMetadataJoinRelation(eleJoins) Else Return Nothing
+        eleJoin = DirectCast(Me.Element.SelectSingleNode(String.Format("JoinRelation[@JoinRelationID='{0}']", sJoinRelationID)), XmlElement)
+        If Not eleJoin Is Nothing Then Return New rdMetadataJoinRelation(eleJoin) Else Return Nothing
     End Function
 
     Public Function FindJoinRelationDetails(ByVal sJoinRelationID As String, ByVal sFromColumnName As String, ByVal sToColumnName As String) As rdMetadataJoinRelationDetails

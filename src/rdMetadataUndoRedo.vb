@@ -135,13 +135,13 @@ Public Class rdMetadataUndoRedo
         If iPos < sParts.Length - 2 Then bRedoOK = True
         HttpContext.Current.Response.Cookies.Remove("rdMdAllowUndo")
         HttpContext.Current.Response.Cookies.Remove("rdMdAllowRedo")
-        Dim cookie2 As New HttpCookie("rdMdAllowUndo", bUndoOK)
+        Dim cookieUndo As New HttpCookie("rdMdAllowUndo", bUndoOK)
         ' Page script must read these cookies.
-        cookie2.HttpOnly = False
-        HttpContext.Current.Response.SetCookie(cookie2)
-        Dim cookie As New HttpCookie("rdMdAllowRedo", bRedoOK)
-        cookie.HttpOnly = False
-        HttpContext.Current.Response.SetCookie(cookie)
+        cookieUndo.HttpOnly = False
+        HttpContext.Current.Response.SetCookie(cookieUndo)
+        Dim cookieRedo As New HttpCookie("rdMdAllowRedo", bRedoOK)
+        cookieRedo.HttpOnly = False
+        HttpContext.Current.Response.SetCookie(cookieRedo)
     End Sub
     Private Function isSettingsFile(ByVal sFilename As String)
         Const iNumChars As Integer = 200

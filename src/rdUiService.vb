@@ -129,15 +129,15 @@ Public Class rdUiService
 		Dim sMetadataID As String = http.Request("MetadataID")
 		' An absent MetadataID is passed on as an empty string, not Nothing.
 		If IsNothing(sMetadataID) Then sMetadataID = ""
-		Dim _rdMetadataUndoRedo As new rdMetadataUndoRedo(sMetadataID)
-		_rdMetadataUndoRedo.Undo
+		Dim objUndoRedo As new rdMetadataUndoRedo(sMetadataID)
+		objUndoRedo.Undo
 	End Sub
 
 	Private Sub subRedo()
 		Dim sMetadataID As String = http.Request("MetadataID")
 		If IsNothing(sMetadataID) Then sMetadataID = ""
-		Dim _rdMetadataUndoRedo As new rdMetadataUndoRedo(sMetadataID)
-		_rdMetadataUndoRedo.Redo
+		Dim objUndoRedo As new rdMetadataUndoRedo(sMetadataID)
+		objUndoRedo.Redo
 	End Sub
 
 
@@ -882,13 +882,13 @@ Public Class rdUiService
 		End If
 
 		Dim objMetaBuilder As new rdMetaBuilder(sMetadataID)
-		Dim rdMetadataJoinRelation As rdMetadataJoinRelation = objMetaBuilder.FindJoinRelation(sJoinRelationID)
+		Dim objJoinRelation As rdMetadataJoinRelation = objMetaBuilder.FindJoinRelation(sJoinRelationID)
 
-		If IsNothing(rdMetadataJoinRelation) Then
+		If IsNothing(objJoinRelation) Then
 			Throw new Exception("Cound not find JoinRelation.")
 		End If
 
-		rdMetadataJoinRelation.AddFreshJoinRelationDetails(false)
+		objJoinRelation.AddFreshJoinRelationDetails(false)
 		
 		objMetaBuilder.SaveMetadata
 

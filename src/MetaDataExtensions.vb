@@ -223,7 +223,6 @@ Public Class rdConnection
     ''' becomes a failed result with a message.
     ''' </summary>
     Public Function TestConnection() As Boolean 'Returns false AND sets sLastError if test failed
-        Dim bSucceeded As Boolean = False
         Dim sMessage As String = Nothing
         Try
             TestOk = DbProvider.TestConnection(sMessage)

@@ -111,7 +111,6 @@ SkipBlock:
       Next
       sName = String.Join(" ", strWords)
     Catch ex As Exception
-      Dim str As String = ""
     End Try
 
     Return GetValidLabel(sName.Trim)
@@ -378,8 +377,7 @@ Public Class MetadataUtility
     ' Wrapping in « » makes the pattern cover the whole name without anchors. A word character is
     ' required, so an empty name fails, and dots, braces, angle brackets, backslashes, quotes and
     ' « » anywhere make the name invalid.
-    Dim bIsValid As Boolean = Text.RegularExpressions.Regex.IsMatch("«" & sName & "»", "«[\s-_]*\w[^{}<>\\\.""«»]*»")
-    Return bIsValid
+    Return Text.RegularExpressions.Regex.IsMatch("«" & sName & "»", "«[\s-_]*\w[^{}<>\\\.""«»]*»")
   End Function
 
   ''' <summary>
@@ -486,9 +484,7 @@ Public Class XmlHelper
   End Function
   Public Shared Function SetBoolean(eleElement As Xml.XmlElement, attrName As String, value As Boolean,
                                     fnBeforeChange As OnBeforeChange, fnAfterChange As OnAfterChange) As Boolean
-    Dim sText As String
-    sText = XmlHelper.BooleanToString(value)
-    Return SetString(eleElement, attrName, sText, fnBeforeChange, fnAfterChange)
+    Return SetString(eleElement, attrName, XmlHelper.BooleanToString(value), fnBeforeChange, fnAfterChange)
   End Function
 
   Public Shared Function SetDate(eleElement As Xml.XmlElement, attrName As String, value As DateTime) As Boolean
@@ -497,9 +493,7 @@ Public Class XmlHelper
 
   Public Shared Function SetDate(eleElement As Xml.XmlElement, attrName As String, value As DateTime,
                                  fnBeforeChange As OnBeforeChange, fnAfterChange As OnAfterChange) As Boolean
-    Dim sText As String
-    sText = XmlHelper.DateTimeToString(value)
-    Return SetString(eleElement, attrName, sText, fnBeforeChange, fnAfterChange)
+    Return SetString(eleElement, attrName, XmlHelper.DateTimeToString(value), fnBeforeChange, fnAfterChange)
   End Function
 
   Public Shared Function SetString(eleElement As Xml.XmlElement, attrName As String, value As String) As Boolean

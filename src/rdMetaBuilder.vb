@@ -226,8 +226,7 @@ Public Class rdMetaBuilder
 #Region "Public Methods that Return Classes"
     Public Function GetConnections() As List(Of rdConnection)
         Dim ndConns = _settings.SelectNodes("Setting/Connections/Connection")
-        Dim rdConns = XmlHelper.CreateList(Of rdConnection)(ndConns)
-        Return rdConns
+        Return XmlHelper.CreateList(Of rdConnection)(ndConns)
     End Function
     Public Function FindTable(ByVal sFullTableName As String, ByVal sSchema As String, ByVal sTableName As String) As rdMetadataTable
         Return _metaData.FindTable(sFullTableName, sSchema, sTableName)
@@ -248,8 +247,7 @@ Public Class rdMetaBuilder
     Public Function FindConnection(ByVal sConnID As String) As rdConnection
         Dim eleConnection = GetConnectionElement(sConnID)
         If eleConnection Is Nothing Then Return Nothing
-        Dim rdConn As New rdConnection(eleConnection)
-        Return rdConn
+        Return New rdConnection(eleConnection)
     End Function
 
     Public Function FindConnectionMetadata(ByVal sConnectionID As String, ByVal sMetadataID As String) As rdConnectionMetadata
@@ -257,8 +255,7 @@ Public Class rdMetaBuilder
                String.Format("Setting/Connections/Connection[@ID={0}]//Metadata[@ID={1}]", rdUtility.XPathQuote(sConnectionID), rdUtility.XPathQuote(sMetadataID))), _
                     XmlElement)
         If eleMeta Is Nothing Then Return Nothing
-        Dim rdConnMeta As New rdConnectionMetadata(eleMeta)
-        Return rdConnMeta
+        Return New rdConnectionMetadata(eleMeta)
     End Function
 
     Private Function FindOrCreateConnectionMetadata(ByVal sConnectionID As String, ByVal sMetadataID As String) As rdConnectionMetadata
@@ -427,8 +424,7 @@ Public Class rdMetaBuilder
 #Region "Methods that Access the Source Database"
     Private Function GetDatabaseConnection(ByVal sConnID As String) As DatabaseConnection
         Dim eleConnection = GetConnectionElement(sConnID)
-        Dim rdConn = DatabaseConnection.Create(eleConnection, True)
-        Return rdConn
+        Return DatabaseConnection.Create(eleConnection, True)
     End Function
 
     Private Function GetSourceSchemaColumns(ByVal sConnID As String, ByVal sTableName As String, ByVal sSqlSource As String, ByRef sErrors As String) As List(Of DataBaseColumn)

@@ -470,8 +470,7 @@ Partial Public Class rdMetadataJoinRelation
     End Function
 
     Public Function DetailCount() As Integer
-        Dim details As XmlNodeList = Me.Element.SelectNodes("JoinRelationDetails")
-        Return details.Count
+        Return Me.Element.SelectNodes("JoinRelationDetails").Count
     End Function
 
     Public Function Matches(ByVal join As JoinWithTables, ByVal sRelation As String) As Boolean

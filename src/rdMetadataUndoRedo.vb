@@ -149,7 +149,7 @@ Public Class rdMetadataUndoRedo
         ' The bounds 0 To 200 give 201 chars. Unread slots stay NUL, so short files are still
         ' searched.
         Dim ach(0 To iNumChars) As Char
-        Dim iCount As Integer = sReader.ReadBlock(ach, 0, ach.Length)
+        sReader.ReadBlock(ach, 0, ach.Length)
         Dim sFileTop As String = New String(ach)
         sReader.Close()
         Return sFileTop.Contains("<Setting")

@@ -144,7 +144,6 @@ Public Class rdUiService
 	Private Sub subConnectionSetValue()
 
 		Dim sConnectionID As String = http.Request("ConnectionID")
-		Dim sConnectionType As String = http.Request("ConnectionType")
 		Dim sAttribute As String = http.Request("Attribute")
 		Dim sJavaScript As String
 		' Value is required. When it is absent, Trim throws before the other parameters are
@@ -796,9 +795,6 @@ Public Class rdUiService
 
 		Dim sMetadataID As String = http.Request("MetadataID")
 		Dim sTableName As String = http.Request("TableName")
-		Dim sFromColumn As String = ""
-		Dim sToColumn As String = ""
-		Dim sJavaScript As String = ""
 
 		If String.IsNullOrEmpty(sMetadataID) Then
 			Throw new Exception("Missing parameter MetadataID.")

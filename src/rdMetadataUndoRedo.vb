@@ -143,7 +143,7 @@ Public Class rdMetadataUndoRedo
         cookieRedo.HttpOnly = False
         HttpContext.Current.Response.SetCookie(cookieRedo)
     End Sub
-    Private Function isSettingsFile(ByVal sFilename As String)
+    Private Function isSettingsFile(ByVal sFilename As String) As Boolean
         Const iNumChars As Integer = 200
         Dim sReader As StreamReader = New StreamReader(sFilename)
         ' The bounds 0 To 200 give 201 chars. Unread slots stay NUL, so short files are still

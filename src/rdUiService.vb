@@ -11,7 +11,7 @@ Public Class rdUiService
 	''' Evaluated when the instance is constructed. sGetPhysicalPath reads
 	''' HttpContext.Current.Request, so the class must be created inside a request.
 	''' </summary>
-	Dim _sSettingsFilename = sGetPhysicalPath & "/_Definitions/_Settings.lgx"
+	Dim _sSettingsFilename As String = sGetPhysicalPath & "/_Definitions/_Settings.lgx"
 
 	''' <summary>
 	''' Checks run in a fixed order: disabled state first, then the security right, and only then is
@@ -376,7 +376,7 @@ Public Class rdUiService
 
 		' Now add the new Metadata element to the settings xml file.
 
-		Dim eleMetadata As XmlElement = DirectCast(eleConnection.AppendChild(xmlSettings.CreateElement("Metadata")), XmlElement)
+		Dim eleMetadata As XmlElement = eleConnection.AppendChild(xmlSettings.CreateElement("Metadata"))
 		eleMetadata.SetAttribute("ID", sMetadataID)
 		eleMetadata.SetAttribute("MetadataName", sFriendlyName)
 				

@@ -76,7 +76,7 @@ Public Class BuilderHost
 
     ''' <summary>The value after "Key=" in an answer of Key=Value lines.</summary>
     Public Shared Function AnswerValue(ByVal sAnswer As String, ByVal sKey As String) As String
-        Return sAnswer.Split(ChrW(10)).First(Function(s) s.StartsWith(sKey & "=")).Substring(sKey.Length + 1).TrimEnd(ChrW(13))
+        Return sAnswer.Split(ControlChars.Lf).First(Function(s) s.StartsWith(sKey & "=")).Substring(sKey.Length + 1).TrimEnd(ControlChars.Cr)
     End Function
 
     Public Function Settings() As XmlDocument
